@@ -134,9 +134,9 @@ Public Class clsBroadcast
                 ' The old socket is closed before the new one binds, so the same port can be bound
                 ' again.
                 If Not ConnIn Is Nothing Then
+                    IncomingThread.Abort()
                     ConnIn.Close() 'wenn schon ein ConnIn existiert, dann schließen:
                     ConnIn = Nothing
-                    IncomingThread.Abort()
                     IncomingThread = Nothing
                 End If
                 ConnIn = New UdpClient(CInt(AdditionalInformation)) 'und dann neu erstellen
@@ -146,9 +146,9 @@ Public Class clsBroadcast
                 Info.Show(EnumInfowichtigkeit.Information_unschädlich, "UDPBroadcast: Höre auf Port " & AdditionalInformation)
             Case 1 'UDP schließen
                 If Not ConnIn Is Nothing Then
+                    IncomingThread.Abort()
                     ConnIn.Close()
                     ConnIn = Nothing
-                    IncomingThread.Abort()
                     IncomingThread = Nothing
                 End If
                 Info.Show(EnumInfowichtigkeit.Information_unschädlich, "Socket geschlossen")
@@ -285,9 +285,9 @@ Public Class clsBroadcast
     Sub UnloadPlugin() Implements IOutput.UnloadPlugin, IInput.UnloadPlugin
         InputHost = Nothing
         If Not ConnIn Is Nothing Then
+            IncomingThread.Abort()
             ConnIn.Close()
             ConnIn = Nothing
-            IncomingThread.Abort()
             IncomingThread = Nothing
         End If
         If Not ConnOut Is Nothing Then

@@ -93,7 +93,7 @@ Public Class BroadcastTests
     End Function
 
     Private Function NextEvent() As StrucEvent
-        Dim TheEvent As StrucEvent
+        Dim TheEvent As New StrucEvent
         Assert.True(Raised.TryTake(TheEvent, 5000), "no event raised")
         Return TheEvent
     End Function

@@ -18,6 +18,7 @@ Public Class BroadcastTests
     Private ReadOnly Plugin As New clsBroadcast
     Private ReadOnly Raised As New BlockingCollection(Of StrucEvent)
     Private ReadOnly Shown As New StringWriter
+    Private Shared ReadOnly Text8 As Text.Encoding = Text.Encoding.UTF8
 
     Public Sub New()
         Console.SetOut(TextWriter.Synchronized(Shown))
@@ -80,8 +81,6 @@ Public Class BroadcastTests
             Sender.Send(Bytes, Bytes.Length, New IPEndPoint(IPAddress.Loopback, Port))
         End Using
     End Sub
-
-    Private Shared ReadOnly Text8 As Text.Encoding = Text.Encoding.UTF8
 
     ''' <summary>Runs the given actions and returns the first datagram that reaches Port.</summary>
     Private Shared Function Received(ByVal Send As Action) As String

@@ -69,7 +69,7 @@ Public Class clsBroadcast
                 TheAction.AdditionalInformation = bPortnummer & "&" & bNachricht
             Case 3 'Nachricht an IP senden
                 Dim bIP As String
-                bIP = InputBox("Bitte geben Sie die Ziel-IP ein.", "Ziel-IP", "localhost")
+                bIP = InputBox("Bitte geben Sie die Ziel-IP ein.", "Ziel-IP", "127.0.0.1")
                 If bIP = "" Then
                     Return False
                 End If
@@ -90,7 +90,7 @@ Public Class clsBroadcast
                 End If
                 TheAction.Description = "UDP an " & TheAction.AdditionalInformation & " auf " & bPortnummer & ": " & bNachricht
                 ' Layout "ip&port&message". ExecuteAction takes the IP before the first "&" and
-                ' the message after the last "&".
+                ' the message after the second "&", so the message itself may contain "&".
                 TheAction.AdditionalInformation &= "&" & bPortnummer & "&" & bNachricht
                 Return True
             Case 4 'Nachricht an Standardhost senden
@@ -135,6 +135,7 @@ Public Class clsBroadcast
                 ' again.
                 If Not ConnIn Is Nothing Then
                     IncomingThread.Abort()
+                    IncomingThread.Join()
                     ConnIn.Close() 'wenn schon ein ConnIn existiert, dann schließen:
                     ConnIn = Nothing
                     IncomingThread = Nothing
@@ -147,6 +148,7 @@ Public Class clsBroadcast
             Case 1 'UDP schließen
                 If Not ConnIn Is Nothing Then
                     IncomingThread.Abort()
+                    IncomingThread.Join()
                     ConnIn.Close()
                     ConnIn = Nothing
                     IncomingThread = Nothing
@@ -164,7 +166,7 @@ Public Class clsBroadcast
                 Dim pos As Integer
                 Dim pos2 As Integer
                 pos = AdditionalInformation.IndexOf("&")
-                pos2 = AdditionalInformation.LastIndexOf("&")
+                pos2 = AdditionalInformation.IndexOf("&", pos + 1)
                 If pos = -1 Or pos2 = -1 Then
                     Exit Sub
                 End If
@@ -181,13 +183,14 @@ Public Class clsBroadcast
                 Dim pos As Integer
                 pos = AdditionalInformation.IndexOf("&")
                 Dim ip() As IPAddress
-                ' If the name resolves to several addresses, only the first is used. If it
-                ' resolves to none, the previous StandardEndPoint is kept.
+                ' If the name resolves to several addresses, the first IPv4 one is used, since ConnOut
+                ' sends over IPv4, else the first. If it resolves to none, the previous
+                ' StandardEndPoint is kept.
                 ip = System.Net.Dns.GetHostAddresses(AdditionalInformation.Substring(pos + 1))
                 If ip.Length = 0 Then
                     Exit Sub
                 End If
-                StandardEndPoint = New IPEndPoint(ip(0), AdditionalInformation.Substring(0, pos))
+                StandardEndPoint = New IPEndPoint(If(Array.Find(ip, Function(a) a.AddressFamily = AddressFamily.InterNetwork), ip(0)), AdditionalInformation.Substring(0, pos))
         End Select
     End Sub
 
@@ -197,10 +200,10 @@ Public Class clsBroadcast
         Sendebytes = System.Text.Encoding.UTF8.GetBytes(Text)
         Try
             ConnOut.Send(Sendebytes, Sendebytes.Length, Empfänger)
+            Info.Show(EnumInfowichtigkeit.Information_unschädlich, "UDP gesendet: " & Text)
         Catch ex As Exception
             Info.Show(EnumInfowichtigkeit.Fehler, "Konnte nicht senden: " & ex.Message)
         End Try
-        Info.Show(EnumInfowichtigkeit.Information_unschädlich, "UDP gesendet: " & Text)
     End Sub
 
     ''' <summary>
@@ -283,13 +286,14 @@ Public Class clsBroadcast
     End Sub
 
     Sub UnloadPlugin() Implements IOutput.UnloadPlugin, IInput.UnloadPlugin
-        InputHost = Nothing
         If Not ConnIn Is Nothing Then
             IncomingThread.Abort()
+            IncomingThread.Join()
             ConnIn.Close()
             ConnIn = Nothing
             IncomingThread = Nothing
         End If
+        InputHost = Nothing
         If Not ConnOut Is Nothing Then
             ConnOut.Close()
         End If

@@ -15,6 +15,8 @@ Public Class BroadcastTests
     Implements IHost, IDisposable
 
     Private Const Port As Integer = 8000
+    ''' <summary>An answer that accepts the value that the prompt offers.</summary>
+    Private Const Offered As String = "(offered)"
     Private ReadOnly Plugin As New clsBroadcast
     Private ReadOnly Raised As New BlockingCollection(Of StrucEvent)
     Private ReadOnly Shown As New StringWriter
@@ -47,7 +49,7 @@ Public Class BroadcastTests
                     If Answer Is Nothing Then
                         Prompt.CancelButton.PerformClick()
                     Else
-                        Prompt.Controls.OfType(Of TextBox)().Single().Text = Answer
+                        If Answer <> Offered Then Prompt.Controls.OfType(Of TextBox)().Single().Text = Answer
                         Prompt.AcceptButton.PerformClick()
                     End If
                 Next
@@ -125,7 +127,8 @@ Public Class BroadcastTests
 
     <Fact>
     Public Sub SendToIpReachesThePort()
-        Assert.Equal("Grüße", Received(Sub() DefineAndRun(3, "127.0.0.1", CStr(Port), "Grüße")))
+        ' The IP offered is this machine's, and the message may contain "&".
+        Assert.Equal("Grüße & mehr", Received(Sub() DefineAndRun(3, Offered, CStr(Port), "Grüße & mehr")))
     End Sub
 
     <Theory>

@@ -228,8 +228,8 @@ Public Class clsBroadcast
 
     Private Sub IncomingMessage(ByVal Text As String)
         Info.Show(EnumInfowichtigkeit.Information_kritisch, "UDPBroadcast empfangen: " & Text)
-        ' 23 is PluginID and 0 is the only event index in GetEventList.
-        InputHost.EventRaised(New StrucEvent(23, 0, Text))
+        ' 0 is the only event index in GetEventList.
+        InputHost.EventRaised(New StrucEvent(PluginID, 0, Text))
     End Sub
 
     ''' <summary>
